@@ -1452,7 +1452,7 @@ Public Class SJList
                             ' when the icon name differs from the previous icon drawn in this row.
                             If Cell.IconName <> IconName Then
                                 Dim GNew As Graphics = Graphics.FromImage(BuildIcon)
-                                GNew.DrawImage(Cell.Icon, 0, RowPadding / 2, BuildIcon.Width, BuildIcon.Height)
+                                GNew.DrawImage(Cell.Icon, 0, CSng(RowPadding / 2), BuildIcon.Width, BuildIcon.Height)
                                 GNew.Dispose()
                                 IconName = Cell.IconName
                             End If

@@ -1,0 +1,21 @@
+Namespace Global.LibLorbeto.Globals
+    Public Module modGlobals
+        ''' <summary>
+        ''' Gives library code the keyboard state without needing the project's My namespace.
+        ''' </summary>
+        Public ReadOnly MyComputer As New Microsoft.VisualBasic.Devices.Computer
+
+        ''' <summary>
+        ''' The error log. Each entry is written as one line to System.Diagnostics.Trace.
+        ''' </summary>
+        Public Class cLog
+            Public Shared Sub Add(ByVal Text As String)
+                Trace.WriteLine(Text)
+            End Sub
+
+            Public Shared Sub AddAction(ByVal ex As Exception, ByVal Method As Reflection.MethodBase)
+                Add(Method.DeclaringType.Name & "." & Method.Name & ": " & ex.Message)
+            End Sub
+        End Class
+    End Module
+End Namespace
