@@ -2666,9 +2666,7 @@ Public Class SJList
             DecrementFocused(1)
             RedrawNeeded = True
         ElseIf KeyCode = Keys.Home Then
-            ' Home clears the focus rather than moving it, so nothing is selected below unless
-            ' Shift keeps the old selection.
-            FocusedItem = Nothing
+            FocusedItem = GridRows.ByIndex(0)
             EnsureFocusedVisible()
             RedrawNeeded = True
         ElseIf KeyCode = Keys.End Then
