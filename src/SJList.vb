@@ -1554,7 +1554,7 @@ Public Class SJList
                     G.DrawRectangle(FocusPen, 0, Y, GridBitmap.Width - 1, RowHeight() - 1)
                 Else
                     Try
-                        G.DrawRectangle(FocusPen, 0, Y, ColWidths(CurrentCol).Width, RowHeight() - 1)
+                        G.DrawRectangle(FocusPen, 0, Y, ColWidths(0).Width, RowHeight() - 1)
                     Catch ex As Exception
                         cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
                     End Try

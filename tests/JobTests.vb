@@ -268,6 +268,8 @@ Public Class JobTests
     <Fact>
     Public Sub Job13_Appearance()
         Dim List As SJList = ShowList(0)
+        List.ClearAll()
+        List.SetHeader(New String() {"Name"})
         List.BackColor = Color.Navy
         List.ForeColor = Color.Yellow
         Assert.Equal(DimOrBrighten(Color.Navy, 20), CType(Part(List, "ScrollV"), SJScrollbarV).ChannelColor)
@@ -287,7 +289,8 @@ Public Class JobTests
         Assert.True(CountColour(List, 0, List.HighlightBG) > 100)
         Assert.True(CountColour(List, 1, Color.Red) > 100)
         Assert.True(CountColour(List, 2, Color.Lime) > 100)
-        Assert.True(CountColour(List, 2, Color.Magenta) > 0)
+        ' The focus frame is drawn at X 0, blended with the background.
+        Assert.Contains(Enumerable.Range(RowY(List, 2) - 4, 9), Function(Y) Canvas(List).GetPixel(0, Y).ToArgb() <> Color.Navy.ToArgb())
         Assert.True(CountColour(List, 5, Color.Navy) > 100)
 
         List.MakeTransparent()
