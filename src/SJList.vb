@@ -2372,6 +2372,9 @@ Public Class SJList
                 Case MouseTask.Splittermove
                     DoingWhat = MouseTask.None
                     If e.Button = Windows.Forms.MouseButtons.Left Then RedrawNoSort()
+                Case MouseTask.HighlightRect
+                    ' The rows the rectangle selected in MouseMove stay selected.
+                    RaiseEvent SelectedIndexChanged(Me, New EventArgs)
                 Case Else
                     If AllowSelectableRows = False Then Exit Select
                     ' Shift-release keeps TempFirstSelected as the anchor for further

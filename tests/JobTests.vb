@@ -182,7 +182,7 @@ Public Class JobTests
         Send(Pic, "OnDoubleClick", EventArgs.Empty)
         Mouse(Pic, "OnMouseDoubleClick", 20, RowY(List, 0))
         Send(Pic, "OnLostFocus", EventArgs.Empty)
-        Assert.Equal("changed,click,changed,click,changed,click,got,double,mousedouble,lost", String.Join(",", Seen))
+        Assert.Equal("changed,click,changed,click,changed,click,changed,got,double,mousedouble,lost", String.Join(",", Seen))
     End Sub
 
     <Fact>
