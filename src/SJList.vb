@@ -2380,6 +2380,8 @@ Public Class SJList
                     ' Shift-release keeps TempFirstSelected as the anchor for further
                     ' Shift-clicks.
                     If MyComputer.Keyboard.ShiftKeyDown Then Exit Select
+                    ' Ctrl-release keeps the toggle that MouseDown made.
+                    If MyComputer.Keyboard.CtrlKeyDown Then Exit Select
                     ' The raw index is used here, not clamped. Releasing below the last row
                     ' deselects everything.
                     TempFirstSelected = RowIndexAt(e.Y)
