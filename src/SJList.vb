@@ -2439,6 +2439,11 @@ Public Class SJList
         RaiseEvent DragDrop(Me, e)
     End Sub
 
+    Private Sub PicDisplay_DragLeave(ByVal sender As Object, ByVal e As System.EventArgs) Handles PicDisplay.DragLeave
+        ' A leave carries no drag data, so no DragEventArgs is passed on.
+        RaiseEvent DragLeave(sender, Nothing)
+    End Sub
+
     Private Sub PicDisplay_DragOver(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles PicDisplay.DragOver
 
         ' Passed on whether or not AllowDrop is set.
