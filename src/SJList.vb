@@ -2100,6 +2100,8 @@ Public Class SJList
     'Scrlooll to the topmost row
     Public Sub MakeTop(ByVal RowIndex As Integer)
         CalcTopRowIndex(RowIndex)
+        ' RedrawBody takes the top row from the bar's value, so the bar is moved there as well.
+        ScrollV.Value = TopRowIndex
         RedrawBody()
     End Sub
 
