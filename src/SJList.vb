@@ -1856,6 +1856,7 @@ Public Class SJList
         ' SuppressUpdate on the rows no longer applies afterwards.
         GridRows.ClearSuppressCount()
         GridRows.RenumberRows()
+        GridRows.NeedsSort = False
     End Sub
 
     Public Sub Sort()

@@ -1,10 +1,18 @@
 Public Class clsGridRows
     Inherits LibLorbeto.clsCollection(Of clsRow)
 
-    ''' <summary>Set by SJList.SetupSort; DrawGrid sorts while it is set.</summary>
+    ''' <summary>
+    ''' Set by SJList.SetupSort and by every Add; cleared once a sort has put the rows back.
+    ''' DrawGrid sorts while it is set.
+    ''' </summary>
     Public NeedsSort As Boolean = False
 
     Private SuppressCount As Integer = 0
+
+    Public Overrides Function Add(ByVal Item As clsRow, Optional ByVal Key As String = "", Optional ByVal Before As clsRow = Nothing, Optional ByVal After As clsRow = Nothing) As Boolean
+        NeedsSort = True
+        Return MyBase.Add(Item, Key, Before, After)
+    End Function
 
     Public Function ByID(ByVal ID As Integer) As clsRow
         For Each Row As clsRow In Me

@@ -121,16 +121,24 @@ Public Class JobTests
 
     <Fact>
     Public Sub Job07_SortByCodeAndByHeaderClicks()
-        Dim List As SJList = ShowList(5)
+        Dim List As SJList = ShowList()
         List.SetupSort(1, SortOrder.Ascending)
         List.DrawGrid()
-        Assert.Equal("k5", List.Row(0).Key)
+        Assert.Equal("k40", List.Row(0).Key)
 
         List.AllowUserSorting = True
         Click(List, 10, 5)
         Assert.Equal("k1", List.Row(0).Key)
         Click(List, 10, 5)
-        Assert.Equal("k5", List.Row(0).Key)
+        Assert.Equal("k40", List.Row(0).Key)
+
+        ' The sorted list keeps its place, and a row added later still lands in order.
+        Key(List, Windows.Forms.Keys.End)
+        Assert.Equal("k1", List.FocusedRow.Key)
+        Assert.True(List.TopItem().Index > 0)
+        List.Add("k99", "Item 99")
+        List.DrawGrid()
+        Assert.Equal("k99", List.Row(0).Key)
     End Sub
 
     <Fact>

@@ -14,7 +14,7 @@ Namespace Global.LibLorbeto
         ''' Inserts before Before or after After when one is given and present, otherwise appends.
         ''' Returns False when the key is already present.
         ''' </summary>
-        Public Function Add(ByVal Item As T, Optional ByVal Key As String = "", Optional ByVal Before As T = Nothing, Optional ByVal After As T = Nothing) As Boolean
+        Public Overridable Function Add(ByVal Item As T, Optional ByVal Key As String = "", Optional ByVal Before As T = Nothing, Optional ByVal After As T = Nothing) As Boolean
             If Key Is Nothing Then Key = ""
             If Key.Length > 0 AndAlso ContainsKey(Key) Then Return False
 
