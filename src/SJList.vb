@@ -304,7 +304,7 @@ Public Class SJList
     ''' </summary>
     Public Property HighlightBG As Color
         Get
-            If Focused = True Then
+            If ContainsFocus = True Then
                 Return mvarHLBG
             Else
 
@@ -318,7 +318,7 @@ Public Class SJList
 
     Public Property HighlightFG As Color
         Get
-            If Focused Then
+            If ContainsFocus Then
                 Return mvarHLFG
             Else
                 ' Unfocused text is given a colour contrasting with the derived highlight

@@ -300,6 +300,12 @@ Public Class JobTests
         ' The focus frame is drawn at X 0, blended with the background.
         Assert.Contains(Enumerable.Range(RowY(List, 2) - 4, 9), Function(Y) Canvas(List).GetPixel(0, Y).ToArgb() <> Color.Navy.ToArgb())
         Assert.True(CountColour(List, 5, Color.Navy) > 100)
+        ' A row clicked in a list that holds the focus (a click hands it to PicDisplay) is drawn
+        ' in the HighlightBG the caller set.
+        List.HighlightBG = Color.Orange
+        Send(Part(List, "PicDisplay"), "OnClick", EventArgs.Empty)
+        Click(List, 20, RowY(List, 0))
+        Assert.True(CountColour(List, 0, Color.Orange) > 100)
 
         List.MakeTransparent()
         List.DrawGrid()
