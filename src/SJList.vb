@@ -1010,6 +1010,7 @@ Public Class SJList
             Dim NewHeight As Integer = GetRequiredHeaderHeight()
             Dim NewWidth As Integer = GridWidthRequired
             If NewWidth < PicDisplay.ClientSize.Width Then NewWidth = PicDisplay.ClientSize.Width
+            HeaderBitmap.Dispose()
             HeaderBitmap = New Bitmap(NewWidth, NewHeight)
 
         Catch ex As Exception
@@ -1026,6 +1027,7 @@ Public Class SJList
 
             VisibleRows = CalcVisibleRows()
             Try
+                GridBitmap.Dispose()
                 ' A Bitmap cannot be created with zero width or height, so a collapsed control
                 ' gets a 1x1 bitmap.
                 If NewHeight < 1 Or NewWidth < 1 Then
@@ -1799,6 +1801,7 @@ Public Class SJList
             End If
 
             If ResizeNeeded Then
+                If PicDisplay.BackgroundImage IsNot Nothing Then PicDisplay.BackgroundImage.Dispose()
                 If PicDisplay.ClientSize.Width < 1 Or PicDisplay.ClientSize.Height < 1 Then
                     PicDisplay.BackgroundImage = New Bitmap(50, 50)
                 Else
