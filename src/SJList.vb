@@ -1497,6 +1497,7 @@ Public Class SJList
                             ' In transparent mode cell backgrounds are skipped, so everything but
                             ' the text stays magenta.
                             If Transparent = False Then 'Only draw background if we're not using transparency
+                                CellBG.Dispose()
                                 CellBG = New SolidBrush(Cell.BG)
                                 G.FillRectangle(CellBG, X, Y, ColWidth, RowHeight() - 1)
                             End If
@@ -1533,6 +1534,14 @@ Public Class SJList
                             G.FillRectangle(ThisCallout2, ImageOffset - 6, Y, 3, RowHeight() - 1)
                             G.FillRectangle(ThisCallout3, ImageOffset - 3, Y, 3, RowHeight() - 1)
                         End If
+
+                        ' Brushes made for this cell alone are freed once it is drawn.
+                        If CellFG IsNot RowFG Then CellFG.Dispose()
+                        If ThisCallout1 IsNot Callout1 Then
+                            ThisCallout1.Dispose()
+                            ThisCallout2.Dispose()
+                            ThisCallout3.Dispose()
+                        End If
                     End If
 
 
@@ -1564,6 +1573,14 @@ Public Class SJList
                 End If
             End If
 
+            BuildIcon.Dispose()
+            RowBG.Dispose()
+            RowFG.Dispose()
+            CellBG.Dispose()
+            Callout1.Dispose()
+            Callout2.Dispose()
+            Callout3.Dispose()
+            FocusPen.Dispose()
 
         Catch ex As Exception
             cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
