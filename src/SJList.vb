@@ -1767,6 +1767,8 @@ Public Class SJList
             Next
             G.FillRectangle(HeaderBGBrush, retx, rety, HeaderBitmap.Width - retx, HeaderHeight)
 
+            HeaderTop.Dispose()
+            HeaderDown.Dispose()
             G.Dispose()
         Catch ex As Exception
             cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
