@@ -2240,7 +2240,7 @@ Public Class SJList
                     DeselectIfNotDragging = True
                 Else
                     If AllowSelectableRows Then
-                        If MyComputer.Keyboard.ShiftKeyDown Then
+                        If My.Computer.Keyboard.ShiftKeyDown Then
                             ' Shift-click selects the inclusive range between the anchor from the
                             ' last MouseUp and this row, in either direction. Without an anchor or
                             ' multiselect, nothing changes.
@@ -2263,7 +2263,7 @@ Public Class SJList
                                 Next
                                 RedrawBody()
                             End If
-                        ElseIf MyComputer.Keyboard.CtrlKeyDown Then
+                        ElseIf My.Computer.Keyboard.CtrlKeyDown Then
                             If Idx >= 0 Then ToggleRowAndFocus(Idx, False)
                         Else 'No shift or ctrl pressed
                             If SelectedRows.Count() >= 1 Then
@@ -2404,9 +2404,9 @@ Public Class SJList
                     If AllowSelectableRows = False Then Exit Select
                     ' Shift-release keeps TempFirstSelected as the anchor for further
                     ' Shift-clicks.
-                    If MyComputer.Keyboard.ShiftKeyDown Then Exit Select
+                    If My.Computer.Keyboard.ShiftKeyDown Then Exit Select
                     ' Ctrl-release keeps the toggle that MouseDown made.
-                    If MyComputer.Keyboard.CtrlKeyDown Then Exit Select
+                    If My.Computer.Keyboard.CtrlKeyDown Then Exit Select
                     ' The raw index is used here, not clamped. Releasing below the last row
                     ' deselects everything.
                     TempFirstSelected = RowIndexAt(e.Y)

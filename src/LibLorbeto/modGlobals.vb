@@ -1,11 +1,6 @@
 Namespace Global.LibLorbeto.Globals
     Public Module modGlobals
         ''' <summary>
-        ''' Gives library code the keyboard state without needing the project's My namespace.
-        ''' </summary>
-        Public ReadOnly MyComputer As New Microsoft.VisualBasic.Devices.Computer
-
-        ''' <summary>
         ''' The error log. Each entry is written as one line to System.Diagnostics.Trace.
         ''' </summary>
         Public Class cLog
