@@ -346,7 +346,7 @@ Public Class SJList
     ''' These values replace the designer's. ScrollH starts at 1, which PaintGrid treats as the left
     ''' edge.
     ''' </summary>
-    Private Sub ListControl_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub SJList_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Me.ScrollH.Minimum = 1
         ScrollH.Maximum = 100
         ScrollH.LargeChange = 10
@@ -1293,7 +1293,7 @@ Public Class SJList
             Dim DestX As Integer = 0
             If GridBitmap.Width > PicDisplay.ClientSize.Width Then
                 Dim Diff As Integer = GridBitmap.Width - PicDisplay.ClientSize.Width
-                ' ScrollH.Minimum is set to 1 in ListControl_Load, so a value of 1 is the left
+                ' ScrollH.Minimum is set to 1 in SJList_Load, so a value of 1 is the left
                 ' edge.
                 If ScrollH.Value = 1 Then
                     DestX = 0 'We're at the left edge, which is x=0
@@ -1932,7 +1932,7 @@ Public Class SJList
 #End Region
 
 #Region "Private Scroll routines"
-    Private Sub ScrollBar1_ValueChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ScrollV.ValueChanged
+    Private Sub ScrollV_ValueChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ScrollV.ValueChanged
         CalcTopRowIndex(ScrollV.Value)
         RedrawBody()
     End Sub
@@ -1968,7 +1968,7 @@ Public Class SJList
     ''' <summary>
     ''' A resize runs the full DrawGrid, including a pending sort.
     ''' </summary>
-    Private Sub ListControl_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Resize
+    Private Sub SJList_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Resize
         CreateBackgroundIfNeeded()
         DrawGrid()
     End Sub
@@ -2018,7 +2018,7 @@ Public Class SJList
     ''' <summary>
     ''' PicDisplay sits at 0,0 in the same coordinates, so the rectangle is passed on unchanged.
     ''' </summary>
-    Private Sub ListControl_Invalidated(sender As Object, e As InvalidateEventArgs) Handles MyBase.Invalidated
+    Private Sub SJList_Invalidated(sender As Object, e As InvalidateEventArgs) Handles MyBase.Invalidated
         PicDisplay.Invalidate(e.InvalidRect)
     End Sub
 
@@ -2086,7 +2086,7 @@ Public Class SJList
 
     ''' <summary>
     ''' When every row fits, the list scrolls to the top regardless of RowIndex. Setting
-    ''' ScrollV.Value goes through ScrollBar1_ValueChanged, which recalculates TopRowIndex and
+    ''' ScrollV.Value goes through ScrollV_ValueChanged, which recalculates TopRowIndex and
     ''' redraws.
     ''' </summary>
     Public Sub EnsureVisible(ByVal RowIndex As Integer)
@@ -2567,7 +2567,7 @@ Public Class SJList
     End Function
 #End Region
 
-    Private Sub CustomScrollbarH1_ValueChanged(sender As Object, e As EventArgs) Handles ScrollH.ValueChanged
+    Private Sub ScrollH_ValueChanged(sender As Object, e As EventArgs) Handles ScrollH.ValueChanged
         If Suppressed() Then Return
 
         PaintGrid()
@@ -2585,7 +2585,7 @@ Public Class SJList
         RaiseEvent MouseClick(sender, e)
     End Sub
 
-    Private Sub CustomScrollbarH1_Load(sender As Object, e As EventArgs) Handles ScrollH.Load
+    Private Sub ScrollH_Load(sender As Object, e As EventArgs) Handles ScrollH.Load
 
     End Sub
 
