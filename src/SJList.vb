@@ -253,8 +253,6 @@ Public Class SJList
             Else
                 mvarFocusedIndex = -1
             End If
-
-            Dim L As Integer = mvarFocusedIndex
         End Set
     End Property
 
@@ -1228,7 +1226,7 @@ Public Class SJList
         Dim EstimatedRow As Integer = ((Y - HeaderHeight()) - (RowHeight() / 2) - 2) / RowHeight()
         ' BitmapY is where PicDisplay last drew the body. With a header that is HeaderHeight() +
         ' 1, so this rounds to 0 for any row height above 2. Without a header it is 0.
-        Dim DrawStartIndex As Integer = (BitmapY - HeaderHeight()) / (RowHeight() / 1)
+        Dim DrawStartIndex As Integer = (BitmapY - HeaderHeight()) / RowHeight()
         ' The result is not clamped unless ValidOnly is set. It can be negative or past the last
         ' row, so callers pass it through IsValidRow or RestrictToValid before indexing.
         Dim R As Integer = EstimatedRow - DrawStartIndex + TopRowIndex
@@ -1286,8 +1284,6 @@ Public Class SJList
             Dim DestY As Integer = 0
             If UseHeaderRow Then DestY = HeaderHeight() + 1
 
-            Dim DestCanvasY As Integer = DestY 'Used to keep track of where to start drawing the body
-
             'Calculate the X position on the canvas
             '--------------------------------------
             Dim DestX As Integer = 0
@@ -1318,12 +1314,12 @@ Public Class SJList
 
             'Draw the grid
             '-------------
-            G.DrawImage(GridBitmap, CanvasXLoc, DestCanvasY)
+            G.DrawImage(GridBitmap, CanvasXLoc, DestY)
 
 
             ' RowIndexAt reads this to map mouse Y back to a row, so it must match the Y the body
             ' was just drawn at.
-            BitmapY = DestCanvasY 'Remember this from last time, used for calculating RowIndexAt()
+            BitmapY = DestY 'Remember this from last time, used for calculating RowIndexAt()
             ' The header is drawn after the body and at the same DestX. It covers the top strip
             ' and scrolls sideways with the columns, but never vertically.
             If UseHeaderRow Then G.DrawImage(HeaderBitmap, DestX, 0)
@@ -1349,7 +1345,6 @@ Public Class SJList
         Try
             Dim T As String = ""
 
-            Dim Icons As New LibLorbeto.clsCollection(Of Bitmap)
             ' The icon bitmap is sized from the row height, so icons scale with Font and
             ' RowPadding.
             Dim BuildIcon As New Bitmap(RowHeight() - 2, RowHeight - 1)
@@ -1420,7 +1415,6 @@ Public Class SJList
 
             Row.Bounds = BGRect
 
-            Dim CurrentX As Single = 0
             Dim CurrentY As Single = 0
             Dim CurrentWidth As Single = 0
             If Row.RowFont IsNot Nothing Then
@@ -1632,7 +1626,6 @@ Public Class SJList
     ''' </summary>
     Public Sub FocusRow(ByVal R As clsRow, Optional ByVal WithSelect As Boolean = True)
         mvarFocusedIndex = R.Index
-        Dim L As Integer = mvarFocusedIndex
 
         If WithSelect Then
             Try : R.Selected = True
@@ -1653,7 +1646,6 @@ Public Class SJList
     Public Sub DrawGrid(ByVal RestoreFocused As Boolean)
         If RestoreFocused Then
             mvarFocusedIndex = FocusedRowIndexBackup
-            Dim T As Integer = mvarFocusedIndex
         End If
         RedrawNoSort()
     End Sub
@@ -2418,7 +2410,6 @@ Public Class SJList
 
                         GridRows.Item(TempFirstSelected).Selected = True
                         mvarFocusedIndex = TempFirstSelected
-                        Dim L As Integer = mvarFocusedIndex
 
                         RaiseEvent SelectedIndexChanged(Me, New EventArgs)
                     Else
