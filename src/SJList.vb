@@ -1415,7 +1415,7 @@ Public Class SJList
 
             Row.Bounds = BGRect
 
-            Dim CurrentY As Single = 0
+            Dim TextShift As Single = 0
             Dim CurrentWidth As Single = 0
             If Row.RowFont IsNot Nothing Then
                 BaseFont = Row.RowFont
@@ -1425,7 +1425,7 @@ Public Class SJList
 
             For Each Cell As clsCell In Row.Cells
                 If Cell IsNot Nothing Then
-                    CurrentY = 0
+                    TextShift = 0
                     ' The inherited alignment is written back into the cell. A later change to the
                     ' header's alignment does not affect cells that have already been drawn.
                     If Cell.Alignment = CellAlignment.None Then
@@ -1452,10 +1452,9 @@ Public Class SJList
                                 GNew.Dispose()
                                 IconName = Cell.IconName
                             End If
-                            ' CurrentY holds a horizontal shift here, the icon width plus 2
-                            ' pixels. It pushes the text right of the icon and is added to the
-                            ' measured width.
-                            CurrentY = BuildIcon.Width + 2
+                            ' The icon width plus 2 pixels pushes the text right of the icon and
+                            ' is added to the measured width.
+                            TextShift = BuildIcon.Width + 2
                         Else
                             cLog.Add("icon " & Cell.IconName & " is not in the resource file.")
                         End If
@@ -1469,7 +1468,7 @@ Public Class SJList
                         vFont = BaseFont
                     End If
 
-                    CurrentWidth = G.MeasureString(T, vFont).Width + CurrentY
+                    CurrentWidth = G.MeasureString(T, vFont).Width + TextShift
                     If CurrentCol < ColWidths.Count Then
                         ColWidth = ColWidths(CurrentCol).Width
                         If Me.AllowSelectableRows And Row.Selected Then
@@ -1517,7 +1516,7 @@ Public Class SJList
 
                         ' Half the row padding moves text down so the padding is split above and
                         ' below. With RowPadding -1 the shift is -0.5.
-                        G.DrawString(T, vFont, CellFG, X + Offset + CurrentY, Y + (RowPadding / 2))
+                        G.DrawString(T, vFont, CellFG, X + Offset + TextShift, Y + (RowPadding / 2))
 
                         'Right hand side callout
                         If AutoColumnWidths = False And CurrentWidth > ColWidth Then
