@@ -1843,18 +1843,18 @@ Public Class SJList
     ''' </summary>
     Private Sub SortRowsOnColumn(ByVal ColNum As Integer, ByVal Order As SortOrder)
         Dim SortedList(GridRows.Count() - 1) As clsRow
-        Dim OL As clsRowComparer
+        Dim RowComparer As clsRowComparer
 
         'Copy rows to an array
         For i As Integer = 0 To GridRows.Count() - 1 : SortedList(i) = GridRows.Item(i) : Next
 
         'Create comparer object
-        OL = New clsRowComparer()
-        OL.SortOrder = Order
-        OL.SortCol = ColNum
+        RowComparer = New clsRowComparer()
+        RowComparer.SortOrder = Order
+        RowComparer.SortCol = ColNum
 
         'Sort array
-        Try : Array.Sort(SortedList, OL)
+        Try : Array.Sort(SortedList, RowComparer)
         Catch ex As Exception
             ' If the comparer throws, the rows are re-added in whatever order the array holds at
             ' that point.
