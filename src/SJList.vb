@@ -13,11 +13,11 @@ Public Class SJList
     ''' PicDisplay covers the whole surface, so the base control's mouse and drag events do not
     ''' fire. These replacements are raised from PicDisplay's handlers.
     ''' </summary>
-    Public Shadows Event DragDrop(sender As [Object], e As DragEventArgs)
-    Public Shadows Event DragEnter(sender As [Object], e As DragEventArgs)
-    Public Shadows Event DragOver(sender As [Object], e As DragEventArgs)
-    Public Shadows Event DragLeave(sender As [Object], e As DragEventArgs)
-    Public Shadows Event ItemDrag(sender As [Object], e As DragEventArgs)
+    Public Shadows Event DragDrop(sender As Object, e As DragEventArgs)
+    Public Shadows Event DragEnter(sender As Object, e As DragEventArgs)
+    Public Shadows Event DragOver(sender As Object, e As DragEventArgs)
+    Public Shadows Event DragLeave(sender As Object, e As DragEventArgs)
+    Public Shadows Event ItemDrag(sender As Object, e As DragEventArgs)
     Public Shadows Event MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
     Public Event MouseDoubleclick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
     Public Shadows Event Doubleclick(ByVal sender As Object, ByVal e As System.EventArgs)
