@@ -1720,8 +1720,8 @@ Public Class SJList
             G.SmoothingMode = Drawing.Drawing2D.SmoothingMode.HighQuality
             G.Clear(HeaderBG)
 
-            Dim retx As Single = 0
-            Dim rety As Single = 1
+            Dim X As Single = 0
+            Dim Y As Single = 1
 
             Dim Offset As Integer
             Dim CurrentCol As Integer = 0
@@ -1739,24 +1739,24 @@ Public Class SJList
 
                 ' The background is filled from this column to the right edge before the text is
                 ' drawn. This clears text left over from a previous, wider layout.
-                G.FillRectangle(HeaderBGBrush, retx, rety, HeaderBitmap.Width - retx, HeaderHeight)
+                G.FillRectangle(HeaderBGBrush, X, Y, HeaderBitmap.Width - X, HeaderHeight)
 
                 Offset = GetOffset(CurrentCol, G.MeasureString(Cellcontents, vFont).Width, Cell.Alignment)
 
-                retx = retx + (WidthPadding / 2)
-                G.DrawString(Cellcontents, vFont, HeaderFGBrush, retx + Offset, rety + (RowPadding / 2))
+                X = X + (WidthPadding / 2)
+                G.DrawString(Cellcontents, vFont, HeaderFGBrush, X + Offset, Y + (RowPadding / 2))
 
                 ' ColWidths must have an entry for every header cell. RedrawNoSort runs
                 ' MeasureColumns first, which adds any missing entries.
-                retx += ColWidths(CurrentCol).Width + (WidthPadding / 2)
+                X += ColWidths(CurrentCol).Width + (WidthPadding / 2)
                 ' Splitter lines sit at the column's right boundary, the same X that
                 ' GetSplitterLoc returns without the CanvasXLoc shift.
-                G.DrawLine(HeaderTop, retx, rety, retx, rety + RowHeight())
-                G.DrawLine(HeaderDown, retx + 1, rety, retx + 1, rety + RowHeight())
+                G.DrawLine(HeaderTop, X, Y, X, Y + RowHeight())
+                G.DrawLine(HeaderDown, X + 1, Y, X + 1, Y + RowHeight())
 
                 CurrentCol += 1
             Next
-            G.FillRectangle(HeaderBGBrush, retx, rety, HeaderBitmap.Width - retx, HeaderHeight)
+            G.FillRectangle(HeaderBGBrush, X, Y, HeaderBitmap.Width - X, HeaderHeight)
 
             HeaderTop.Dispose()
             HeaderDown.Dispose()
