@@ -1364,7 +1364,7 @@ Public Class SJList
             G.SmoothingMode = Drawing.Drawing2D.SmoothingMode.AntiAlias
 
             Dim Offset As Single
-            Dim ImageOffset As Single
+            Dim CalloutEnd As Single
 
             Dim X As Single = 0
 
@@ -1522,10 +1522,10 @@ Public Class SJList
                         If AutoColumnWidths = False And CurrentWidth > ColWidth Then
                             ' Worked example: X 6, column width 80, padding 12 gives 98. The three
                             ' 3-pixel strips then cover 89 to 97, ending at the column's splitter.
-                            ImageOffset = X + ColWidths(CurrentCol).Width + WidthPadding
-                            G.FillRectangle(ThisCallout1, ImageOffset - 9, Y, 3, RowHeight() - 1)
-                            G.FillRectangle(ThisCallout2, ImageOffset - 6, Y, 3, RowHeight() - 1)
-                            G.FillRectangle(ThisCallout3, ImageOffset - 3, Y, 3, RowHeight() - 1)
+                            CalloutEnd = X + ColWidths(CurrentCol).Width + WidthPadding
+                            G.FillRectangle(ThisCallout1, CalloutEnd - 9, Y, 3, RowHeight() - 1)
+                            G.FillRectangle(ThisCallout2, CalloutEnd - 6, Y, 3, RowHeight() - 1)
+                            G.FillRectangle(ThisCallout3, CalloutEnd - 3, Y, 3, RowHeight() - 1)
                         End If
 
                         ' Brushes made for this cell alone are freed once it is drawn.
